@@ -23,8 +23,16 @@ Public Class CExampleServer
         Device = aServer.Device
     End Sub
 
+    ''' <summary>
+    ''' Starts the server; global updates online are logged from then on.
+    ''' </summary>
     Public Function Start() As Boolean
-        Return Startup()
+        If Not Startup() Then
+            Return False
+        End If
+        Dim aTrigger As New CProcessTrigger()
+        AddHandler aTrigger.Triggered, Sub(t) CTraceLog.TraceCC(EventLog, "global update")
+        Return RegisterGlobalUpdate(CParameter.eControlingContext.ccOnline, aTrigger)
     End Function
 
     ''' <summary>
