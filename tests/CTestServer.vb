@@ -33,7 +33,7 @@ Public Class CTestServer
         Dim aModel As New DataSet()
         aModel.ReadXml(ModelPath)
         aChange(aModel)
-        Dim strPath As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".xml")
+        Dim strPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Guid.NewGuid().ToString() & ".xml")
         aModel.WriteXml(strPath)
         Return strPath
     End Function
