@@ -11,8 +11,6 @@ Namespace MIDETRA.DTM.Model.ChannelModel
     End Class
 
     Public Class CChannelModule
-        Private m_ChannelBase As CChannelBase
-
         Public ReadOnly Property ChannelNames As New List(Of String)()
         Public ReadOnly Property LanguageTable As CLanguageTable
 
@@ -20,13 +18,12 @@ Namespace MIDETRA.DTM.Model.ChannelModel
         ''' False when the base's table names no channel.
         ''' </summary>
         Public Function Create(ByVal aChannelBase As CChannelBase) As Boolean
-            m_ChannelBase = aChannelBase
             Return aChannelBase.Channels.Columns.Contains("Name")
         End Function
 
         Public Function Init(ByVal aChannelBase As CChannelBase) As Boolean
             ChannelNames.Clear()
-            ChannelNames.AddRange(From aRow As DataRow In m_ChannelBase.Channels.Rows Select strName = aRow("Name").ToString())
+            ChannelNames.AddRange(From aRow As DataRow In aChannelBase.Channels.Rows Select strName = aRow("Name").ToString())
             Return ChannelNames.Count > 0
         End Function
 
