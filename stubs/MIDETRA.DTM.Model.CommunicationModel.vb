@@ -33,11 +33,13 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
     Public Class CCommunicationBase
         Friend Sub New(ByVal aParameters As DataTable, ByVal aDeviceProvider As IDeviceProvider, ByVal aRefParams As Dictionary(Of IProcessTransId, String()))
             Parameters = aParameters
+            ServerKeys = (From aRow As DataRow In aParameters.Rows Select strKey = aRow("ServerKey").ToString()).ToList()
             DeviceProvider = aDeviceProvider
             RefParams = aRefParams
         End Sub
 
         Public ReadOnly Property Parameters As DataTable
+        Public ReadOnly Property ServerKeys As List(Of String)
         Public ReadOnly Property DeviceProvider As IDeviceProvider
         Public ReadOnly Property RefParams As Dictionary(Of IProcessTransId, String())
     End Class
@@ -88,7 +90,7 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
         ''' of each of its reference parameters.
         ''' </summary>
         Public Function GetMultiCommands(ByVal aTransIdList As CProcessTransIdList, ByVal anType As CCommand.eType) As CCommandList
-            Dim aKeys As List(Of String) = (From aRow As DataRow In m_ComBase.Parameters.Rows Select strKey = aRow("ServerKey").ToString()).ToList()
+            Dim aKeys As List(Of String) = m_ComBase.ServerKeys
             Dim aCommands As New CCommandList()
             For i As Integer = 0 To aTransIdList.Count - 1
                 If aKeys.Contains(aTransIdList(i).ServerKey) Then

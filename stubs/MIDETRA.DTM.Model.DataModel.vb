@@ -251,7 +251,7 @@ Namespace MIDETRA.DTM.Model.DataModel
         Implements IMirrorGlobalData
 
         Private m_ComModule As CZenvitecCommunicationModule
-        Private m_Parameters As DataTable
+        Private m_ComBase As CCommunicationBase
         Private m_Parser As CZenvitecDependParser
         Private m_LanguageTable As CLanguageTable
         Private ReadOnly m_RefParams As New Dictionary(Of IProcessTransId, String())()
@@ -330,7 +330,7 @@ Namespace MIDETRA.DTM.Model.DataModel
         End Function
 
         Public Function InitCommunication(ByVal aModelBase As CModelBase, ByVal aComBase As CCommunicationBase, ByVal aComModule As CZenvitecCommunicationModule) As Boolean
-            m_Parameters = aComBase.Parameters
+            m_ComBase = aComBase
             m_ComModule = aComModule
             Return True
         End Function
@@ -446,8 +446,8 @@ Namespace MIDETRA.DTM.Model.DataModel
         ''' </summary>
         Private Function CreateGroupOrder(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abChilds As Boolean, ByVal abRead As Boolean, ByVal anValidateType As COrder.eValidateType) As CCommandOrder
             Dim astrKeys As String() = {}
-            If m_Parameters IsNot Nothing Then
-                astrKeys = (From aRow As DataRow In m_Parameters.Rows
+            If m_ComBase IsNot Nothing Then
+                astrKeys = (From aRow As DataRow In m_ComBase.Parameters.Rows
                             Let strGroup As String = aRow("Group").ToString()
                             Where strGroup = astrGroupPath OrElse (abChilds AndAlso (astrGroupPath = "" OrElse strGroup.StartsWith(astrGroupPath & "/")))
                             Select strKey = aRow("ServerKey").ToString()).ToArray()
@@ -481,7 +481,7 @@ Namespace MIDETRA.DTM.Model.DataModel
         ''' model parameter.
         ''' </summary>
         Private Function CreateOrder(ByVal astrInvokeId As String, ByVal astrKeys As String(), ByVal aValues As CProcessValue(), ByVal abRead As Boolean, ByRef anCode As CCommandOrder.eResponseCode) As CCommandOrder
-            If astrKeys.Length = 0 OrElse m_Parameters Is Nothing OrElse astrKeys.Except(From aRow As DataRow In m_Parameters.Rows Select strKey = aRow("ServerKey").ToString()).Any() Then
+            If astrKeys.Length = 0 OrElse m_ComBase Is Nothing OrElse astrKeys.Except(m_ComBase.ServerKeys).Any() Then
                 anCode = CCommandOrder.eResponseCode.coNoCommand
                 Return Nothing
             End If
