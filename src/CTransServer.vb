@@ -702,11 +702,11 @@ Public MustInherit Class CTransServer
                 Return False
             End If
 
-            ' bError holds the combined success: it starts True and is ANDed with each start
+            ' bError holds the combined success: the module's Create result ANDed with each start
             ' result. And does not short-circuit, so every subserver is started even after one
             ' fails. Subservers start before this server.
-            Dim bError As Boolean = True
             Dim bOK As Boolean = aComModule.Create(aComBase)
+            Dim bError As Boolean = bOK
             If bOK Then
                 Dim aSubserverList As CProcessTransServer() = GetSubServers()
                 For i As Integer = 0 To aSubserverList.Length - 1

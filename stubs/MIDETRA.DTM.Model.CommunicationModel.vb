@@ -80,9 +80,12 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
 
         Public ReadOnly Property LanguageTable As CLanguageTable
 
+        ''' <summary>
+        ''' False when two of the base's parameters share a server key.
+        ''' </summary>
         Public Function Create(ByVal aComBase As CCommunicationBase) As Boolean
             m_ComBase = aComBase
-            Return True
+            Return aComBase.ServerKeys.Distinct().Count() = aComBase.ServerKeys.Count
         End Function
 
         ''' <summary>

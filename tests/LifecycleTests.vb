@@ -44,8 +44,13 @@ Public Class LifecycleTests
     End Sub
 
     <Fact>
-    Public Sub ConnectFailsWithoutModelOrParameters()
+    Public Sub ConnectFailsWithoutModelOrParametersOrWhenModuleCreateFails()
         Assert.False(New CTestServer("missing.xml").CreateCommunicationModule())
+
+        Dim aRefused As New CTestServer(CTestServer.WriteModel(Sub(m) m.Tables("Parameter").Rows.Add(m.Tables("Parameter").Rows(0).ItemArray)))
+        Assert.True(aRefused.Start())
+        Assert.False(aRefused.CreateCommunicationModule())
+        Assert.Equal(0, aRefused.ConnectState)
 
         Dim aServer As New CTestServer(CTestServer.WriteModel(Sub(m) m.Tables("Parameter").Rows.Clear()))
         Assert.True(aServer.Start())
