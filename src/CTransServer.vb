@@ -90,8 +90,8 @@ Public MustInherit Class CTransServer
                 ' A handler exception is traced and the loop goes on, so the remaining items
                 ' are still delivered.
                 RaiseEvent ICommunication_ErrorAsyncEvent(aItems(i))
-            Catch Exception As Exception
-                CTraceLog.TraceErrorExceptionCC(EventLog, Exception)
+            Catch exp As Exception
+                CTraceLog.TraceErrorExceptionCC(EventLog, exp)
             End Try
         Next
     End Sub
@@ -104,8 +104,8 @@ Public MustInherit Class CTransServer
         For i As Integer = 0 To aItems.Length - 1
             Try
                 RaiseEvent ICommunication_WriteAsyncEvent(aItems(i))
-            Catch Exception As Exception
-                CTraceLog.TraceErrorExceptionCC(EventLog, Exception)
+            Catch exp As Exception
+                CTraceLog.TraceErrorExceptionCC(EventLog, exp)
             End Try
         Next
     End Sub
@@ -119,8 +119,8 @@ Public MustInherit Class CTransServer
         For i As Integer = 0 To aItems.Length - 1
             Try
                 RaiseEvent ICommunication_ReadAsyncEvent(aItems(i))
-            Catch Exception As Exception
-                CTraceLog.TraceErrorExceptionCC(EventLog, Exception)
+            Catch exp As Exception
+                CTraceLog.TraceErrorExceptionCC(EventLog, exp)
             End Try
         Next
     End Sub
@@ -162,8 +162,8 @@ Public MustInherit Class CTransServer
                 SyncPrivateFunctionReadCallback(aTransClient, aOrder)
             End If
             Return True
-        Catch InvalidOperationException As InvalidOperationException
-            CTraceLog.TraceCC(EventLog, "PrivateFunctionReadCallback to {0} dismissed: {1}", aTransClient.InvokeId, InvalidOperationException.Message)
+        Catch exp As InvalidOperationException
+            CTraceLog.TraceCC(EventLog, "PrivateFunctionReadCallback to {0} dismissed: {1}", aTransClient.InvokeId, exp.Message)
             Return False
         End Try
     End Function
@@ -198,8 +198,8 @@ Public MustInherit Class CTransServer
                 SyncPrivateFunctionWriteCallback(aTransClient, aOrder)
             End If
             Return True
-        Catch InvalidOperationException As InvalidOperationException
-            CTraceLog.TraceCC(EventLog, "PrivateFunctionWriteCallback to {0} dismissed: {1}", aTransClient.InvokeId, InvalidOperationException.Message)
+        Catch exp As InvalidOperationException
+            CTraceLog.TraceCC(EventLog, "PrivateFunctionWriteCallback to {0} dismissed: {1}", aTransClient.InvokeId, exp.Message)
             Return False
         End Try
     End Function
