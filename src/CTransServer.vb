@@ -702,22 +702,22 @@ Public MustInherit Class CTransServer
                 Return False
             End If
 
-            ' bError holds the combined success: the module's Create result ANDed with each start
+            ' bResult holds the combined success: the module's Create result ANDed with each start
             ' result. And does not short-circuit, so every subserver is started even after one
             ' fails. Subservers start before this server.
             Dim bOK As Boolean = aComModule.Create(aComBase)
-            Dim bError As Boolean = bOK
+            Dim bResult As Boolean = bOK
             If bOK Then
                 Dim aSubserverList As CProcessTransServer() = GetSubServers()
                 For i As Integer = 0 To aSubserverList.Length - 1
                     Dim aServer As CTransServer = CType(aSubserverList(i), CTransServer)
-                    bError = bError And aServer.StartCommunication(aModelBase, aComBase, aComModule)
+                    bResult = bResult And aServer.StartCommunication(aModelBase, aComBase, aComModule)
                 Next
 
-                bError = bError And StartCommunication(aModelBase, aComBase, aComModule)
+                bResult = bResult And StartCommunication(aModelBase, aComBase, aComModule)
             End If
 
-            Return bError
+            Return bResult
         End SyncLock
     End Function
 
