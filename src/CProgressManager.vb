@@ -19,8 +19,7 @@ Public Class CProgressManager
             Return False
         End If
 
-        Dim Phase As CCommunicationProgress.ePhase = aProgress.Phase
-        m_Progresses.Add(strId, Phase)
+        m_Progresses.Add(strId, aProgress.Phase)
         Return True
     End Function
 

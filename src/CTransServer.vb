@@ -777,9 +777,8 @@ Public MustInherit Class CTransServer
             End If
 
             Dim aKeyEntryTable As New CKeyEntryTable()
-            ' The cast opens the table through CZenvitecTable. Nothing is returned when the
-            ' model base is closed or the table cannot be opened.
-            If CType(aKeyEntryTable, CZenvitecTable).TryOpen(aModelBase.ModelDatabase, aTableName) Then
+            ' Nothing is returned when the model base is closed or the table cannot be opened.
+            If aKeyEntryTable.TryOpen(aModelBase.ModelDatabase, aTableName) Then
                 Return aKeyEntryTable
             End If
 
@@ -970,18 +969,13 @@ Public MustInherit Class CTransServer
 
     Protected Overridable Function IDeviceProvider_OnDoTransaction(ByVal aProgress As CCommunicationProgress) As Boolean Implements IDeviceProvider.OnDoTransaction
         ' m_ProgressManager is set whenever the state is csConnected, in StartCommunication
-        ' and in the subserver constructor, so the check above guards the dereference.
+        ' and in the subserver constructor, so the check below guards the dereference.
         If m_ConnectState <> eConnectState.csConnected Then
             Return False
         End If
 
         'Signal ICSTransactionHandler
-        Dim bStarted As Boolean = m_ProgressManager.StartTransaction(aProgress)
-        If Not bStarted Then
-            Return False
-        End If
-
-        Return True
+        Return m_ProgressManager.StartTransaction(aProgress)
     End Function
 
     Protected Overridable Function IDeviceProvider_OnTransactionDone(ByVal aProgress As CCommunicationProgress) As Boolean Implements IDeviceProvider.OnTransactionDone
