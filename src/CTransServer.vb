@@ -1263,11 +1263,11 @@ Public MustInherit Class CTransServer
 
         Private Sub StartTimer()
             If m_Timer Is Nothing Then
-                ' The period -1 makes this a one-shot timer. Each Change pushes the single
-                ' close further out instead of adding a repeat.
-                m_Timer = New Threading.Timer(AddressOf TimerCallback, Nothing, CleanupTime, -1)
+                ' The infinite period makes this a one-shot timer. Each Change pushes the
+                ' single close further out instead of adding a repeat.
+                m_Timer = New Threading.Timer(AddressOf TimerCallback, Nothing, CleanupTime, Timeout.Infinite)
             Else
-                m_Timer.Change(CleanupTime, -1)
+                m_Timer.Change(CleanupTime, Timeout.Infinite)
             End If
         End Sub
 
