@@ -705,9 +705,8 @@ Public MustInherit Class CTransServer
             ' bResult holds the combined success: the module's Create result ANDed with each start
             ' result. And does not short-circuit, so every subserver is started even after one
             ' fails. Subservers start before this server.
-            Dim bOK As Boolean = aComModule.Create(aComBase)
-            Dim bResult As Boolean = bOK
-            If bOK Then
+            Dim bResult As Boolean = aComModule.Create(aComBase)
+            If bResult Then
                 Dim aSubserverList As CProcessTransServer() = GetSubServers()
                 For i As Integer = 0 To aSubserverList.Length - 1
                     Dim aServer As CTransServer = CType(aSubserverList(i), CTransServer)
